@@ -1,0 +1,21 @@
+Imports System.Threading.Tasks
+
+Module AsyncExtensions
+    ' you must adapt it for multiple T results
+    Public Function AsApm(Of T)(task As Task(Of T), callback As AsyncCallback, state As Object) As IAsyncResult
+        If task Is Nothing Then
+            Throw New ArgumentNullException("Async Task: task parameter")
+        Else
+            Dim tcs = New TaskCompletionSource(Of T)(state)
+            task.ContinueWith(Sub(temp)
+                                  If temp.IsFaulted Then
+                                      tcs.TrySetException(New Exception("Async call failed"))
+                                  Else
+                                      tcs.TrySetResult(temp.Result)
+                                  End If
+                              End Sub, TaskScheduler.Default)
+            Return tcs.Task
+        End If
+    End Function
+
+End Module

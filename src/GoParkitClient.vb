@@ -1,0 +1,183 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net.Http
+Imports System.Net.Http.Formatting
+Imports System.Net.Http.Headers
+Imports System.Text
+Imports System.Threading.Tasks
+Imports Newtonsoft.Json
+Imports System.Web
+
+Public Class GoParkitClient
+    Inherits ParkingSystemClient
+
+    Public Sub New(application As HttpApplicationState, errorHandler As IErrorHandler)
+        MyBase.New(application, errorHandler)
+    End Sub
+
+    Public Overrides Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
+        Dim apiResponse As ParkingPaymentResponse
+        Dim goParkitgClient As HttpClient
+        Dim loginRequest As GetLoginRequest
+        Dim searchRequest As SearchParkingTicketRequest
+        Dim sessionGuid As String
+
+        goParkitgClient = DirectCast(application("GoParkitClient"), HttpClient)
+
+        loginRequest = New GetLoginRequest()
+        loginRequest.emailAddress = DirectCast(application("GoParkitUserName"), String)
+        loginRequest.password = DirectCast(application("GoParkitPassword"), String)
+        sessionGuid = request.GoParkitSessionId
+
+        If String.IsNullOrWhiteSpace(sessionGuid) Then
+            sessionGuid = Await Authenticate(goParkitgClient, loginRequest)
+            If Not String.IsNullOrWhiteSpace(sessionGuid) Then
+                request.GoParkitSessionId = sessionGuid
+            Else
+                apiResponse = New ParkingPaymentResponse
+                apiResponse.response_code = 2
+                apiResponse.response_message = "Failure in Authenticating with GoParkitClient " & loginRequest.emailAddress
+                Return apiResponse
+            End If
+        End If
+
+        searchRequest = New SearchParkingTicketRequest()
+        searchRequest.registrationNumber = request.RegNumber
+        searchRequest.sessionGuid = sessionGuid
+        searchRequest.numDaysHistory = 1
+        searchRequest.validTicketsOnly = True
+        searchRequest.basedOnExpiry = True
+
+        errorHandler.BuildLogString("Invoking the GoParkit API with reg number: " & request.RegNumber)
+        Using New StopWatchLogger("GoParkit API", errorHandler)
+
+            Dim checkResponse As ParkingPaymentResponse = Await SearchParkingTicket(searchRequest.registrationNumber)
+            If checkResponse IsNot Nothing Then
+                Return checkResponse
+            End If
+        End Using
+
+        errorHandler.BuildLogString("No response from API")
+        apiResponse = New ParkingPaymentResponse
+        apiResponse.response_code = 2
+        apiResponse.response_message = "Error contacting payment API."
+        Return apiResponse
+    End Function
+
+
+    Public Shared Sub ReadConfig(application As System.Web.HttpApplicationState, configReader As System.Configuration.AppSettingsReader)
+        Dim url As String
+        url = CStr(configReader.GetValue("GoParkitUrl", GetType(String)))
+        application("GoParkitUrl") = url
+        application("GoParkitUserName") = CStr(configReader.GetValue("GoParkitUserName", GetType(String)))
+        application("GoParkitPassword") = CStr(configReader.GetValue("GoParkitPassword", GetType(String)))
+        application("GoParkitClient") = CreateClient(url)
+    End Sub
+
+
+    Protected Function MapResponse(items As List(Of Item)) As List(Of List(Of SqlParameter))
+        Dim request As List(Of List(Of SqlParameter))
+        Dim sublist As List(Of SqlParameter)
+        Dim calculatedExpiry As Date
+
+        Dim tariff As String
+        Dim zone As String
+
+        request = New List(Of List(Of SqlParameter))
+        For Each ticketItem As Item In items
+
+            sublist = New List(Of SqlParameter)
+
+            sublist.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, ticketItem.car.registrationNumber))
+
+            calculatedExpiry = DateAdd(DateInterval.Minute, ticketItem.duration, ticketItem.utcStart)
+
+            calculatedExpiry = calculatedExpiry.ToLocalTime()
+
+            sublist.Add(AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, calculatedExpiry))
+
+            sublist.Add(AddSqlParameter("@nvStartTime", SqlDbType.DateTime, ticketItem.utcStart.ToLocalTime()))
+
+            zone = ticketItem.zone
+            sublist.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, zone))
+
+            tariff = ticketItem.ticketType
+            sublist.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, tariff))
+
+            request.Add(sublist)
+
+        Next
+
+        Return request
+
+    End Function
+
+    Private Async Function SearchParkingTicket(registrationNumber As String) As Task(Of ParkingPaymentResponse)
+        Dim apiClient As HttpClient
+        Dim searchRequestJson As String
+        Dim responseContent As String
+        Dim paymentResponse As ParkingPaymentResponse
+        Dim ticketResponse As SearchParkingTicketResponse
+        Dim postResult As HttpResponseMessage
+
+        apiClient = DirectCast(application("GoParkitClient"), HttpClient)
+
+        Dim searchRequest As New SearchParkingTicketRequest()
+        searchRequest.registrationNumber = registrationNumber
+        searchRequest.basedOnExpiry = True
+        searchRequest.validTicketsOnly = True
+        searchRequest.numDaysHistory = 2
+
+        searchRequestJson = JsonConvert.SerializeObject(searchRequest, Formatting.Indented)
+
+        postResult = Await apiClient.PostAsync(apiClient.BaseAddress.ToString(), New StringContent(searchRequestJson, Encoding.UTF8, "application/json"))
+        postResult.EnsureSuccessStatusCode()
+        responseContent = Await postResult.Content.ReadAsStringAsync()
+
+        ticketResponse = New JsonSerializer().Deserialize(Of SearchParkingTicketResponse)(New JsonTextReader(New StringReader(responseContent)))
+        paymentResponse = New ParkingPaymentResponse()
+        If ticketResponse.status.ToLower() = "success" AndAlso ticketResponse.items.Count > 0 Then
+            paymentResponse.response_code = 0
+            paymentResponse.responseList = MapResponse(ticketResponse.items)
+            errorHandler.BuildLogString("GoParkit API returned data for '" & registrationNumber & "'")
+        Else
+            If ticketResponse.status.ToLower() <> "success" Then
+                paymentResponse.response_code = 2
+                errorHandler.BuildLogString("Unexpected status value in the API response: " + ticketResponse.status)
+            Else
+                paymentResponse.response_code = 1
+                errorHandler.BuildLogString("GoParkit API: No payment found.")
+            End If
+        End If
+
+        Return paymentResponse
+    End Function
+
+    Private Shared Async Function Authenticate(client As HttpClient, request As GetLoginRequest) As Task(Of String)
+        Dim loginRequestJson As String
+        Dim responseContent As String
+        Dim response As GetLoginResponse
+        Dim postResult As HttpResponseMessage
+
+        loginRequestJson = JsonConvert.SerializeObject(request, Formatting.Indented)
+        postResult = Await client.PostAsync(client.BaseAddress.ToString(), New StringContent(loginRequestJson, Encoding.UTF8, "application/json"))
+
+        postResult.EnsureSuccessStatusCode()
+        responseContent = Await postResult.Content.ReadAsStringAsync()
+        response = New JsonSerializer().Deserialize(Of GetLoginResponse)(New JsonTextReader(New StringReader(responseContent)))
+
+        If response.status.ToLower() <> "success" Then
+            Return Nothing
+        Else
+            Return response.sessionGuid
+        End If
+    End Function
+
+    Private Shared Function CreateClient(url As String) As HttpClient
+        Dim client As New HttpClient()
+        client.BaseAddress = New Uri(url)
+        client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
+        Return client
+    End Function
+
+End Class

@@ -14,6 +14,28 @@ Imports Newtonsoft.Json
 ''' This class provides the base functionality of a parking system.
 ''' </remarks>
 Public Class ParkingSystemClient
+    Protected application As HttpApplicationState
+    Protected errorHandler As IErrorHandler
+
+    Public Sub New(application As HttpApplicationState, errorHandler As IErrorHandler)
+        Me.application = application
+        Me.errorHandler = errorHandler
+    End Sub
+
+    Public Overridable Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
+        Return InvokeParkingSystem(request, Nothing)
+    End Function
+
+    Public Function AddSqlParameter(name As String, type As SqlDbType, value As Object) As SqlParameter
+        Dim parameter As New SqlParameter(name, type)
+        parameter.Value = value
+        Return parameter
+    End Function
+
+    Public Shared Function UnixTimeStampToDateTime(seconds As Double) As DateTime
+        Return New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(seconds).ToLocalTime()
+    End Function
+
     Public Async Function InvokeParkingSystem(permit As ParkingCheckRequest, frmParent As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
 
         ' Code 1 with an empty result list is the "vehicle not found" answer that derived clients

@@ -18,7 +18,7 @@ Partial Public Class GoParkitClient
     ''' This provider is searched by registration number alone; other request fields are not passed
     ''' on.
     ''' </summary>
-    Public Async Function SearchParkingTicket(ReqDetails As ParkingPaymentRequest) As Task(Of ParkingPaymentResponse)
+    Public Async Function SearchParkingTicket(ReqDetails As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         Return Await SearchParkingTicket(ReqDetails.RegNumber)
     End Function
 

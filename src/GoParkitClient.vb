@@ -8,7 +8,7 @@ Imports System.Threading.Tasks
 Imports Newtonsoft.Json
 Imports System.Web
 
-Public Class GoParkitClient
+Partial Public Class GoParkitClient
     Inherits ParkingSystemClient
 
     Public Sub New(application As HttpApplicationState, errorHandler As IErrorHandler)
@@ -110,67 +110,6 @@ Public Class GoParkitClient
 
         Return request
 
-    End Function
-
-    Private Async Function SearchParkingTicket(registrationNumber As String) As Task(Of ParkingPaymentResponse)
-        Dim apiClient As HttpClient
-        Dim searchRequestJson As String
-        Dim responseContent As String
-        Dim paymentResponse As ParkingPaymentResponse
-        Dim ticketResponse As SearchParkingTicketResponse
-        Dim postResult As HttpResponseMessage
-
-        apiClient = DirectCast(application("GoParkitClient"), HttpClient)
-
-        Dim searchRequest As New SearchParkingTicketRequest()
-        searchRequest.registrationNumber = registrationNumber
-        searchRequest.basedOnExpiry = True
-        searchRequest.validTicketsOnly = True
-        searchRequest.numDaysHistory = 2
-
-        searchRequestJson = JsonConvert.SerializeObject(searchRequest, Formatting.Indented)
-
-        postResult = Await apiClient.PostAsync(apiClient.BaseAddress.ToString(), New StringContent(searchRequestJson, Encoding.UTF8, "application/json"))
-        postResult.EnsureSuccessStatusCode()
-        responseContent = Await postResult.Content.ReadAsStringAsync()
-
-        ticketResponse = New JsonSerializer().Deserialize(Of SearchParkingTicketResponse)(New JsonTextReader(New StringReader(responseContent)))
-        paymentResponse = New ParkingPaymentResponse()
-        If ticketResponse.status.ToLower() = "success" AndAlso ticketResponse.items.Count > 0 Then
-            paymentResponse.response_code = 0
-            paymentResponse.responseList = MapResponse(ticketResponse.items)
-            errorHandler.BuildLogString("GoParkit API returned data for '" & registrationNumber & "'")
-        Else
-            If ticketResponse.status.ToLower() <> "success" Then
-                paymentResponse.response_code = 2
-                errorHandler.BuildLogString("Unexpected status value in the API response: " + ticketResponse.status)
-            Else
-                paymentResponse.response_code = 1
-                errorHandler.BuildLogString("GoParkit API: No payment found.")
-            End If
-        End If
-
-        Return paymentResponse
-    End Function
-
-    Private Shared Async Function Authenticate(client As HttpClient, request As GetLoginRequest) As Task(Of String)
-        Dim loginRequestJson As String
-        Dim responseContent As String
-        Dim response As GetLoginResponse
-        Dim postResult As HttpResponseMessage
-
-        loginRequestJson = JsonConvert.SerializeObject(request, Formatting.Indented)
-        postResult = Await client.PostAsync(client.BaseAddress.ToString(), New StringContent(loginRequestJson, Encoding.UTF8, "application/json"))
-
-        postResult.EnsureSuccessStatusCode()
-        responseContent = Await postResult.Content.ReadAsStringAsync()
-        response = New JsonSerializer().Deserialize(Of GetLoginResponse)(New JsonTextReader(New StringReader(responseContent)))
-
-        If response.status.ToLower() <> "success" Then
-            Return Nothing
-        Else
-            Return response.sessionGuid
-        End If
     End Function
 
     Private Shared Function CreateClient(url As String) As HttpClient

@@ -14,7 +14,19 @@ Partial Public Class ParkByTextClient
 
     Inherits ParkingSystemClient
 
-    Public Async Function SearchParkingTicket(ReqDetails As ParkingPaymentRequest) As Task(Of ParkingPaymentResponse)
+    Public Sub New(application As HttpApplicationState, errorHandler As IErrorHandler)
+        MyBase.New(application, errorHandler)
+    End Sub
+
+    Public Shared Sub ReadConfig(application As System.Web.HttpApplicationState, configReader As System.Configuration.AppSettingsReader)
+        Dim client As New HttpClient()
+        client.BaseAddress = New Uri(CStr(configReader.GetValue("PayByTextUrl", GetType(String))))
+        application("PayByTextClient") = client
+        application("PayByTextUserName") = CStr(configReader.GetValue("PayByTextUserName", GetType(String)))
+        application("PayByTextPassWord") = CStr(configReader.GetValue("PayByTextPassWord", GetType(String)))
+    End Sub
+
+    Public Async Function SearchParkingTicket(ReqDetails As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
 
         Dim client As HttpClient
         Dim response As HttpResponseMessage

@@ -188,6 +188,9 @@ Public Class PayZoneClient
         application("PayzonePassWord") = CStr(configReader.GetValue("PayzonePassWord", GetType(String)))
         application("PayzoneClientName") = CStr(configReader.GetValue("PayzoneClientName", GetType(String)))
         application("PayZoneClient") = CreateClient(url)
+        application("PayzonePort") = CInt(configReader.GetValue("PayzonePort", GetType(String)))
+        application("PayzoneProductId") = CStr(configReader.GetValue("PayzoneProductId", GetType(String)))
+        application("PayzoneClientId") = CStr(configReader.GetValue("PayzoneClientId", GetType(String)))
 
     End Sub
 
@@ -196,7 +199,7 @@ Public Class PayZoneClient
         broadcastSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
         broadcastSocket.ReceiveTimeout = 10000 'ten seconds
 
-        Dim broadcastEP = New IPEndPoint(IPAddress.Broadcast, broadcastPort)
+        Dim broadcastEP = New IPEndPoint(IPAddress.Parse(System.Configuration.ConfigurationManager.AppSettings("PayzoneBroadcastAddress")), broadcastPort)
         'send broadcast message
         Dim request As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
         broadcastSocket.SendTo(request, broadcastEP)

@@ -195,7 +195,7 @@ Public Class PayZoneClient
     End Sub
 
     Private Shared Function FindRex(broadcastPort As Integer) As IPAddress
-        Dim broadcastSocket As New System.Net.Sockets.Socket(SocketType.Dgram, ProtocolType.Udp)
+        Dim broadcastSocket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         broadcastSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
         broadcastSocket.ReceiveTimeout = 10000 'ten seconds
 

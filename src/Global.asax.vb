@@ -4,9 +4,14 @@ Public Class Global_asax
     Inherits HttpApplication
 
     Sub Application_Start(sender As Object, e As EventArgs)
-        GoParkitClient.ReadConfig(Application, New AppSettingsReader())
-        PayZoneClient.ReadConfig(Application, New AppSettingsReader())
-        ParkByTextClient.ReadConfig(Application, New AppSettingsReader())
-        ParkMagicClient.ReadConfig(Application, New AppSettingsReader())
+        ReadConfig(Application)
+    End Sub
+
+    ''' <summary>Every client's start: its settings and HttpClient go into application state.</summary>
+    Public Shared Sub ReadConfig(application As HttpApplicationState)
+        GoParkitClient.ReadConfig(application, New AppSettingsReader())
+        PayZoneClient.ReadConfig(application, New AppSettingsReader())
+        ParkByTextClient.ReadConfig(application, New AppSettingsReader())
+        ParkMagicClient.ReadConfig(application, New AppSettingsReader())
     End Sub
 End Class

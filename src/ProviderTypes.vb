@@ -49,11 +49,8 @@ End Class
 
 ' Payzone REX: the body of a PayzoneRequest and the server's reply.
 Public Class ValidatePark
-    <XmlElement("numberPlate")>
     Public numberPlate As String
-    <XmlElement("barcode")>
     Public barcode As String
-    <XmlElement("clientId")>
     Public clientId As String
 End Class
 

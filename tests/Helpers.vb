@@ -1,5 +1,3 @@
-Imports System.Configuration
-
 ''' <summary>The hosted site (start.sh) and the clients' start as Global.asax makes it.</summary>
 Module Helpers
     Private ReadOnly site As New HttpClient With {.BaseAddress = New Uri("http://127.0.0.1:8080/TestWS.asmx/")}
@@ -7,10 +5,7 @@ Module Helpers
     ''' <summary>Application state after every client's ReadConfig.</summary>
     Function StartedApplication() As HttpApplicationState
         Dim application = CType(Activator.CreateInstance(GetType(HttpApplicationState), True), HttpApplicationState)
-        GoParkitClient.ReadConfig(application, New AppSettingsReader())
-        PayZoneClient.ReadConfig(application, New AppSettingsReader())
-        ParkByTextClient.ReadConfig(application, New AppSettingsReader())
-        ParkMagicClient.ReadConfig(application, New AppSettingsReader())
+        Global_asax.ReadConfig(application)
         Return application
     End Function
 

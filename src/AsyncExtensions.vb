@@ -9,10 +9,13 @@ Module AsyncExtensions
             Dim tcs = New TaskCompletionSource(Of T)(state)
             task.ContinueWith(Sub(temp)
                                   If temp.IsFaulted Then
-                                      tcs.TrySetException(New Exception("Async call failed"))
+                                      tcs.TrySetException(temp.Exception.InnerExceptions)
+                                  ElseIf temp.IsCanceled Then
+                                      tcs.TrySetCanceled()
                                   Else
                                       tcs.TrySetResult(temp.Result)
                                   End If
+                                  If callback IsNot Nothing Then callback(tcs.Task)
                               End Sub, TaskScheduler.Default)
             Return tcs.Task
         End If

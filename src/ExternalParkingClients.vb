@@ -109,6 +109,8 @@ Partial Public Class PayZoneClient
     Public Overloads Async Function InvokeParkingSystem(permit As ParkingCheckRequest, frmParent As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
 
         Dim response As New ParkingPaymentResponse
+        ' Any step that fails without setting a code below is an error, not a paid session.
+        response.response_code = 2
         Dim ticketDetail As TicketDetailResponse
         Dim payzoneUrl As String = application("PayzoneUrl")
         Dim clientName As String = ""
@@ -124,10 +126,10 @@ Partial Public Class PayZoneClient
         Dim signinmessage As HttpResponseMessage
         Dim res As List(Of SqlClient.SqlParameter)
 
-        'Sign in to obtain a session token
-        signinmessage = Await client.GetAsync("Core/Users?UserName=" + application("PayzoneUserName") + "&Password=" + application("PayzonePassWord"))
-
         Try
+            'Sign in to obtain a session token
+            signinmessage = Await client.GetAsync("Core/Users?UserName=" + application("PayzoneUserName") + "&Password=" + application("PayzonePassWord"))
+
             If signinmessage.IsSuccessStatusCode Then
                 signinResponse = Await signinmessage.Content.ReadAsAsync(Of PayZoneAccessTokenResponse)()
                 If Not signinResponse.AccessToken Is Nothing Then
@@ -199,6 +201,7 @@ Partial Public Class PayZoneClient
             response.response_code = 2
             response.response_message = ex.Message
         End Try
+        client.Dispose()
         Return response
     End Function
 
@@ -208,25 +211,26 @@ Partial Public Class PayZoneClient
         'TELNET to the Payzone Server and retrieve the data
         Try
 
-            Dim ClientSocket As New System.Net.Sockets.TcpClient
-            Await ClientSocket.ConnectAsync(System.Configuration.ConfigurationManager.AppSettings("PayzoneServer"), 35646)
+            Using ClientSocket As New System.Net.Sockets.TcpClient
+                Await ClientSocket.ConnectAsync(System.Configuration.ConfigurationManager.AppSettings("PayzoneServer"), 35646)
 
 
-            Dim NetStream As System.Net.Sockets.NetworkStream = ClientSocket.GetStream
+                Dim NetStream As System.Net.Sockets.NetworkStream = ClientSocket.GetStream
 
-            Dim Writer As New System.IO.StreamWriter(NetStream)
-            Dim Reader As New System.IO.StreamReader(NetStream)
-            Writer.AutoFlush = True
-            Dim Char2Send() As Char = Command.ToArray
+                Dim Writer As New System.IO.StreamWriter(NetStream)
+                Dim Reader As New System.IO.StreamReader(NetStream)
+                Writer.AutoFlush = True
+                Dim Char2Send() As Char = Command.ToArray
 
-            ' Each command ends with a null character.
-            Await Writer.WriteAsync(Command & vbNullChar)
+                ' Each command ends with a null character.
+                Await Writer.WriteAsync(Command & vbNullChar)
 
-            While Reader.Peek > -1
-                Data.Append(Convert.ToChar(Reader.Read))
-            End While
+                While Reader.Peek > -1
+                    Data.Append(Convert.ToChar(Reader.Read))
+                End While
 
-            ClientSocket.Close()
+                ClientSocket.Close()
+            End Using
 
         Catch x As System.Exception
             ' Errors are only logged, and whatever was read before the failure is returned,

@@ -20,8 +20,8 @@ Partial Public Class GoParkitClient
         Dim gpResponse As New ParkingPaymentResponse
 
         ' The session token is kept in application state and shared by all requests, so login only
-        ' happens when none is stored.
-        If sessionToken Is Nothing Then
+        ' happens when none is stored; a refused search drops it, so the next request logs in again.
+        If String.IsNullOrEmpty(sessionToken) Then
             Dim authReq As New GetLoginRequest()
             authReq.emailAddress = application("GoParkitUsername")
             authReq.password = application("GoParkitPassword")
@@ -67,6 +67,7 @@ Partial Public Class GoParkitClient
             Else
                 errorHandler.BuildLogString("Error invoking the GoParkit API: Status " & response.StatusCode.ToString())
                 errorHandler.ProcessError("GoParkit", Nothing, Nothing)
+                application("GoParkitSessionToken") = Nothing
 
                 gpResponse.response_code = ParkByTextResponseCodes.APIError
                 gpResponse.response_message = response.ReasonPhrase

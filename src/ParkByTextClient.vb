@@ -55,12 +55,11 @@ Partial Public Class ParkByTextClient
         client.DefaultRequestHeaders.Accept.Clear()
         client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
 
-        'Invoke the PayByText API
-        response = Await client.GetAsync("?username=" + application("PayByTextUserName") + "&password=" + application("PayByTextPassWord") + "&vehicleReg=" + HttpUtility.UrlEncode(ReqDetails.RegNumber) + "&locationCode=" + HttpUtility.UrlEncode(ReqDetails.LocationId.ToString))
-
-        ' Parsing and deserialization errors, including bad dates from DateTime.Parse, land in the
-        ' Catch and come back as APIError with the exception message.
+        ' Transport, parsing and deserialization errors, including bad dates from DateTime.Parse,
+        ' land in the Catch and come back as APIError with the exception message.
         Try
+            'Invoke the PayByText API
+            response = Await client.GetAsync("?username=" + application("PayByTextUserName") + "&password=" + application("PayByTextPassWord") + "&vehicleReg=" + HttpUtility.UrlEncode(ReqDetails.RegNumber) + "&locationCode=" + HttpUtility.UrlEncode(ReqDetails.LocationId.ToString))
 
             'Get a list of pay-by-text responses
             If response.IsSuccessStatusCode Then

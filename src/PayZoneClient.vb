@@ -65,20 +65,21 @@ Public Class PayZoneClient
     End Function
 
     Private Async Function SendRequestAsync(serverIp As IPAddress, port As Integer, requestXml As String) As Task(Of String)
-        Dim client As New Sockets.TcpClient()
-        Await client.ConnectAsync(serverIp, port)
-        Dim stream As NetworkStream = client.GetStream()
-        Dim reader As New StreamReader(stream, client.Available)
-        Dim str As String
-        Dim writer As New StreamWriter(stream)
-        Await writer.WriteLineAsync(requestXml)
-        Await writer.FlushAsync()
+        Using client As New Sockets.TcpClient()
+            Await client.ConnectAsync(serverIp, port)
+            Dim stream As NetworkStream = client.GetStream()
+            Dim reader As New StreamReader(stream)
+            Dim str As String
+            Dim writer As New StreamWriter(stream)
+            Await writer.WriteLineAsync(requestXml)
+            Await writer.FlushAsync()
 
 
-        'Read Response
-        str = Await reader.ReadToEndAsync()
+            'Read Response
+            str = Await reader.ReadToEndAsync()
 
-        Return str
+            Return str
+        End Using
 
     End Function
 
@@ -195,31 +196,32 @@ Public Class PayZoneClient
     End Sub
 
     Private Shared Function FindRex(broadcastPort As Integer) As IPAddress
-        Dim broadcastSocket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        broadcastSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
-        broadcastSocket.ReceiveTimeout = 10000 'ten seconds
+        Using broadcastSocket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            broadcastSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
+            broadcastSocket.ReceiveTimeout = 10000 'ten seconds
 
-        Dim broadcastEP = New IPEndPoint(IPAddress.Parse(System.Configuration.ConfigurationManager.AppSettings("PayzoneBroadcastAddress")), broadcastPort)
-        'send broadcast message
-        Dim request As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
-        broadcastSocket.SendTo(request, broadcastEP)
+            Dim broadcastEP = New IPEndPoint(IPAddress.Parse(System.Configuration.ConfigurationManager.AppSettings("PayzoneBroadcastAddress")), broadcastPort)
+            'send broadcast message
+            Dim request As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
+            broadcastSocket.SendTo(request, broadcastEP)
 
-        'try to receive message from remote server
-        Dim data As Byte() = New [Byte](1024) {}
-        Dim sender1 = New IPEndPoint(IPAddress.Any, 0)
-        Dim sender As EndPoint = sender1
-        Dim length As Integer = broadcastSocket.ReceiveFrom(data, sender)
-        Dim s As String = System.Text.Encoding.ASCII.GetString(data, 0, length)
+            'try to receive message from remote server
+            Dim data As Byte() = New [Byte](1024) {}
+            Dim sender1 = New IPEndPoint(IPAddress.Any, 0)
+            Dim sender As EndPoint = sender1
+            Dim length As Integer = broadcastSocket.ReceiveFrom(data, sender)
+            Dim s As String = System.Text.Encoding.ASCII.GetString(data, 0, length)
 
-        'get the senders IP and return it
-        Return (DirectCast(sender, IPEndPoint)).Address
+            'get the senders IP and return it
+            Return (DirectCast(sender, IPEndPoint)).Address
+        End Using
 
     End Function
 
     Public Shared Function CreateClient(url As String) As HttpClient
         ServicePointManager.Expect100Continue = True
         ServicePointManager.DefaultConnectionLimit = 9999
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim client As New HttpClient()
         client.BaseAddress = New Uri(url)

@@ -20,6 +20,15 @@ Public Class GoParkitClientTests
     End Function
 
     <Fact>
+    Public Async Function RefusedSessionTokenIsDroppedSoTheNextCheckLogsInAgain() As Task
+        Dim application = StartedApplication()
+        application("GoParkitSessionToken") = "expired"
+        Dim client As New GoParkitClient(application, New ErrorHandler())
+        Assert.Equal(2, (Await client.CheckVehicleAsync(Check("AB12CDE"))).response_code)
+        Assert.Equal(0, (Await client.CheckVehicleAsync(Check("AB12CDE"))).response_code)
+    End Function
+
+    <Fact>
     Public Async Function EmptyItemListGivesCode1WithNoList() As Task
         Dim answer = Await New GoParkitClient(StartedApplication(), New ErrorHandler()).CheckVehicleAsync(Check("ZZ99ZZZ"))
         Assert.Equal(1, answer.response_code)
@@ -58,10 +67,13 @@ Public Class PayZoneClientTests
         Assert.Equal(1, unknown.response_code)
     End Function
 
-    <Fact>
-    Public Async Function WebApiFailedSignInGivesCode2() As Task
+    <Theory>
+    <InlineData("PayzonePassWord", "wrong")>
+    <InlineData("PayzoneUrl", "http://127.0.0.1:9/")>
+    <InlineData("PayzoneClientName", "Elsewhere")>
+    Public Async Function WebApiFailedSignInOrLookUpGivesCode2(setting As String, value As String) As Task
         Dim application = StartedApplication()
-        application("PayzonePassWord") = "wrong"
+        application(setting) = value
         Dim answer = Await New PayZoneClient(application, New ErrorHandler()).InvokeParkingSystem(Check("KX70PLT"), Nothing)
         Assert.Equal(2, answer.response_code)
     End Function
@@ -98,6 +110,8 @@ Public Class ParkByTextClientTests
         Dim answer = Await New ParkByTextClient(application, New ErrorHandler()).SearchParkingTicket(Check("LOC12ON"))
         Assert.Equal(2, answer.response_code)
         Assert.Equal("Invalid username or password", answer.response_message)
+        application("PayByTextClient") = New HttpClient With {.BaseAddress = New Uri("http://127.0.0.1:9/")}
+        Assert.Equal(2, (Await New ParkByTextClient(application, New ErrorHandler()).SearchParkingTicket(Check("LOC12ON"))).response_code)
     End Function
 End Class
 

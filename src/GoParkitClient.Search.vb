@@ -13,7 +13,6 @@ Partial Public Class GoParkitClient
 
     Private Async Function SearchParkingTicket(RegistrationNumber As String) As Task(Of ParkingPaymentResponse)
 
-        Dim baseUrl As String = application("GoParkitUrl")
         Dim sessionToken As String = application("GoParkitSessionToken")
         Dim client As HttpClient = application("GoParkitClient")
         Dim response As HttpResponseMessage
@@ -23,7 +22,7 @@ Partial Public Class GoParkitClient
         ' happens when none is stored; a refused search drops it, so the next request logs in again.
         If String.IsNullOrEmpty(sessionToken) Then
             Dim authReq As New GetLoginRequest()
-            authReq.emailAddress = application("GoParkitUsername")
+            authReq.emailAddress = application("GoParkitUserName")
             authReq.password = application("GoParkitPassword")
 
             ' A login exception returns APIError with a "Login failure:" prefix and skips the

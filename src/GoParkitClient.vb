@@ -17,12 +17,11 @@ Partial Public Class GoParkitClient
 
     Public Overrides Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         Dim apiResponse As ParkingPaymentResponse
-        Dim goParkitgClient As HttpClient
+        Dim client As HttpClient
         Dim loginRequest As GetLoginRequest
-        Dim searchRequest As SearchParkingTicketRequest
         Dim sessionGuid As String
 
-        goParkitgClient = DirectCast(application("GoParkitClient"), HttpClient)
+        client = DirectCast(application("GoParkitClient"), HttpClient)
 
         loginRequest = New GetLoginRequest()
         loginRequest.emailAddress = DirectCast(application("GoParkitUserName"), String)
@@ -30,7 +29,7 @@ Partial Public Class GoParkitClient
         sessionGuid = request.GoParkitSessionId
 
         If String.IsNullOrWhiteSpace(sessionGuid) Then
-            sessionGuid = Await Authenticate(goParkitgClient, loginRequest)
+            sessionGuid = Await Authenticate(client, loginRequest)
             If Not String.IsNullOrWhiteSpace(sessionGuid) Then
                 request.GoParkitSessionId = sessionGuid
             Else
@@ -41,17 +40,10 @@ Partial Public Class GoParkitClient
             End If
         End If
 
-        searchRequest = New SearchParkingTicketRequest()
-        searchRequest.registrationNumber = request.RegNumber
-        searchRequest.sessionGuid = sessionGuid
-        searchRequest.numDaysHistory = 1
-        searchRequest.validTicketsOnly = True
-        searchRequest.basedOnExpiry = True
-
         errorHandler.BuildLogString("Invoking the GoParkit API with reg number: " & request.RegNumber)
         Using New StopWatchLogger("GoParkit API", errorHandler)
 
-            Dim checkResponse As ParkingPaymentResponse = Await SearchParkingTicket(searchRequest.registrationNumber)
+            Dim checkResponse As ParkingPaymentResponse = Await SearchParkingTicket(request.RegNumber)
             If checkResponse IsNot Nothing Then
                 Return checkResponse
             End If
@@ -76,14 +68,11 @@ Partial Public Class GoParkitClient
 
 
     Protected Function MapResponse(items As List(Of Item)) As List(Of List(Of SqlParameter))
-        Dim request As List(Of List(Of SqlParameter))
+        Dim responseList As List(Of List(Of SqlParameter))
         Dim sublist As List(Of SqlParameter)
         Dim calculatedExpiry As Date
 
-        Dim tariff As String
-        Dim zone As String
-
-        request = New List(Of List(Of SqlParameter))
+        responseList = New List(Of List(Of SqlParameter))
         For Each ticketItem As Item In items
 
             sublist = New List(Of SqlParameter)
@@ -98,17 +87,15 @@ Partial Public Class GoParkitClient
 
             sublist.Add(AddSqlParameter("@nvStartTime", SqlDbType.DateTime, ticketItem.utcStart.ToLocalTime()))
 
-            zone = ticketItem.zone
-            sublist.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, zone))
+            sublist.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, ticketItem.zone))
 
-            tariff = ticketItem.ticketType
-            sublist.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, tariff))
+            sublist.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, ticketItem.ticketType))
 
-            request.Add(sublist)
+            responseList.Add(sublist)
 
         Next
 
-        Return request
+        Return responseList
 
     End Function
 

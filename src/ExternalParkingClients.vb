@@ -41,7 +41,7 @@ Public Class ParkingSystemClient
         ' Code 1 with an empty result list is the "vehicle not found" answer that derived clients
         ' replace.
         Dim response As New ParkingPaymentResponse
-        response.response_code = 1
+        response.response_code = ParkByTextResponseCodes.NoPaymentFound
         response.responseList = New List(Of List(Of SqlClient.SqlParameter))
         Return response
 
@@ -61,7 +61,7 @@ Partial Public Class ParkMagicClient
         Dim Response As ParkingPaymentResponse = Await InvokeParkMagic(permit.RegNumber, permit)
         ' The barcode is tried only when the plate lookup returned 1 (not found) and barcode
         ' checking is on. Its result then replaces the plate result, even when it is an error.
-        If Response.response_code = 1 And doBarcodeCheck Then
+        If Response.response_code = ParkByTextResponseCodes.NoPaymentFound And doBarcodeCheck Then
             If Not permit.Barcode Is Nothing Then Response = Await InvokeParkMagic(permit.Barcode, permit)
         End If
         Return Response
@@ -90,13 +90,13 @@ Partial Public Class ParkMagicClient
                 errorHandler.ProcessError("ParkMagic", Nothing, Nothing)
                 ' A non-success HTTP status is reported as code 2, with the reason phrase as the
                 ' message.
-                Response.response_code = 2
+                Response.response_code = ParkByTextResponseCodes.APIError
                 Response.response_message = responseMessage.ReasonPhrase
             End If
         Catch ex As Exception
             errorHandler.BuildLogString("Error invoking the ParkMagic API: " & ex.ToString)
             errorHandler.ProcessError("ParkMagic", ex, Nothing)
-            Response.response_code = 2
+            Response.response_code = ParkByTextResponseCodes.APIError
             Response.response_message = ex.Message
         End Try
         Return Response
@@ -110,7 +110,7 @@ Partial Public Class PayZoneClient
 
         Dim response As New ParkingPaymentResponse
         ' Any step that fails without setting a code below is an error, not a paid session.
-        response.response_code = 2
+        response.response_code = ParkByTextResponseCodes.APIError
         Dim ticketDetail As TicketDetailResponse
         Dim payzoneUrl As String = application("PayzoneUrl")
         Dim clientName As String = ""
@@ -160,7 +160,7 @@ Partial Public Class PayZoneClient
                             ' Result codes used here are 0 for a paid session found, 1 for no
                             ' payment found and 2 for a call or transport failure.
                             If ticketDetail.Tickets.Count > 0 Then
-                                response.response_code = 0
+                                response.response_code = ParkByTextResponseCodes.ParkingPaymentFound
                                 response.responseList = New List(Of List(Of SqlClient.SqlParameter))
                                 res = New List(Of SqlClient.SqlParameter)
                                 res.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, ticketDetail.Tickets.First.RetLicencePlate))
@@ -177,7 +177,7 @@ Partial Public Class PayZoneClient
                                 errorHandler.BuildLogString("Payzone API returned data for '" & ticketDetail.Tickets.First.RetLicencePlate & "'")
                             Else
                                 errorHandler.BuildLogString("Payzone API: No payment found.")
-                                response.response_code = 1
+                                response.response_code = ParkByTextResponseCodes.NoPaymentFound
                                 response.response_message = "Vehicle not found"
                             End If
                         End If
@@ -185,20 +185,20 @@ Partial Public Class PayZoneClient
                 Else
                     errorHandler.BuildLogString("Error invoking the PayZone API: Status " & signinResponse.StatusCode.ToString)
                     errorHandler.ProcessError("PayZone", Nothing, Nothing)
-                    response.response_code = 2
+                    response.response_code = ParkByTextResponseCodes.APIError
                     response.response_message = signinmessage.ReasonPhrase
                 End If
             Else
                 errorHandler.BuildLogString("Error invoking the PayZone API: Status " & signinmessage.StatusCode.ToString)
                 errorHandler.ProcessError("PayZone", Nothing, Nothing)
-                response.response_code = 2
+                response.response_code = ParkByTextResponseCodes.APIError
                 response.response_message = signinmessage.ReasonPhrase
             End If
 
         Catch ex As Exception
             errorHandler.BuildLogString("Error invoking the PayZone API: " & ex.Message)
             errorHandler.ProcessError("PayZone", Nothing, Nothing)
-            response.response_code = 2
+            response.response_code = ParkByTextResponseCodes.APIError
             response.response_message = ex.Message
         End Try
         client.Dispose()

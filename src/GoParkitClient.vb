@@ -34,7 +34,7 @@ Partial Public Class GoParkitClient
                 request.GoParkitSessionId = sessionGuid
             Else
                 apiResponse = New ParkingPaymentResponse
-                apiResponse.response_code = 2
+                apiResponse.response_code = ParkByTextResponseCodes.APIError
                 apiResponse.response_message = "Failure in Authenticating with GoParkitClient " & loginRequest.emailAddress
                 Return apiResponse
             End If
@@ -51,7 +51,7 @@ Partial Public Class GoParkitClient
 
         errorHandler.BuildLogString("No response from API")
         apiResponse = New ParkingPaymentResponse
-        apiResponse.response_code = 2
+        apiResponse.response_code = ParkByTextResponseCodes.APIError
         apiResponse.response_message = "Error contacting payment API."
         Return apiResponse
     End Function

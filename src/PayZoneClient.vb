@@ -106,7 +106,7 @@ Public Class PayZoneClient
         ticket = New ParkingPaymentResponse()
 
         If response.header.ResponseCode = 0 Then
-            ticket.response_code = 0
+            ticket.response_code = ParkByTextResponseCodes.ParkingPaymentFound
             ticket.responseList = New List(Of List(Of SqlParameter))
 
             Dim sublist As List(Of SqlParameter)
@@ -128,13 +128,13 @@ Public Class PayZoneClient
             errorHandler.BuildLogString("Payzone API returned data for '" & response.body.parktag.NumberPlate & "'")
         Else
             If response.header.ResponseCode = 312 Or response.header.ResponseCode = 316 Then
-                ticket.response_code = 1
+                ticket.response_code = ParkByTextResponseCodes.NoPaymentFound
                 ticket.response_message = response.header.errorMessage
                 errorHandler.BuildLogString("Payzone API: No payment found.")
 
             Else
 
-                ticket.response_code = 2
+                ticket.response_code = ParkByTextResponseCodes.APIError
                 ticket.response_message = response.header.errorMessage
                 errorHandler.BuildLogString("Error invoking the Payzone API: Status " & response.header.errorMessage)
 

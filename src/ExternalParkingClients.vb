@@ -36,7 +36,7 @@ Public Class ParkingSystemClient
         Return New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(seconds).ToLocalTime()
     End Function
 
-    Public Async Function InvokeParkingSystem(permit As ParkingCheckRequest, frmParent As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
+    Public Async Function InvokeParkingSystem(permit As ParkingCheckRequest, apiClient As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
 
         ' Code 1 with an empty result list is the "vehicle not found" answer that derived clients
         ' replace.
@@ -57,7 +57,7 @@ End Class
 Partial Public Class ParkMagicClient
     Inherits ParkingSystemClient
 
-    Public Overloads Async Function InvokeParkingSystem(permit As ParkingCheckRequest, frmParent As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
+    Public Overloads Async Function InvokeParkingSystem(permit As ParkingCheckRequest, apiClient As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
         Dim Response As ParkingPaymentResponse = Await InvokeParkMagic(permit.RegNumber, permit)
         ' The barcode is tried only when the plate lookup returned 1 (not found) and barcode
         ' checking is on. Its result then replaces the plate result, even when it is an error.
@@ -106,7 +106,7 @@ End Class
 Partial Public Class PayZoneClient
     Inherits ParkingSystemClient
 
-    Public Overloads Async Function InvokeParkingSystem(permit As ParkingCheckRequest, frmParent As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
+    Public Overloads Async Function InvokeParkingSystem(permit As ParkingCheckRequest, apiClient As Net.Http.HttpClient) As Task(Of ParkingPaymentResponse)
 
         Dim response As New ParkingPaymentResponse
         ' Any step that fails without setting a code below is an error, not a paid session.
@@ -220,7 +220,6 @@ Partial Public Class PayZoneClient
                 Dim Writer As New System.IO.StreamWriter(NetStream)
                 Dim Reader As New System.IO.StreamReader(NetStream)
                 Writer.AutoFlush = True
-                Dim Char2Send() As Char = Command.ToArray
 
                 ' Each command ends with a null character.
                 Await Writer.WriteAsync(Command & vbNullChar)

@@ -107,8 +107,6 @@ Partial Public Class ParkByTextClient
 
                     For Each Prop As JProperty In Properties
 
-                        Prop.CreateReader()
-
                         Select Case Prop.Name
 
                             Case "responseCode"

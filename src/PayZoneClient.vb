@@ -209,8 +209,7 @@ Public Class PayZoneClient
             Dim data As Byte() = New [Byte](1024) {}
             Dim sender1 = New IPEndPoint(IPAddress.Any, 0)
             Dim sender As EndPoint = sender1
-            Dim length As Integer = broadcastSocket.ReceiveFrom(data, sender)
-            Dim s As String = System.Text.Encoding.ASCII.GetString(data, 0, length)
+            broadcastSocket.ReceiveFrom(data, sender)
 
             'get the senders IP and return it
             Return (DirectCast(sender, IPEndPoint)).Address
